@@ -175,7 +175,7 @@ Module Module1
 
             LogWriteLine("Within outer for loop count: " & intAttempts)
 
-            colservicelist = objWMIService.ExecQuery(Now & " Select * from Win32_Service where Name = 'M1 Server' or " _
+            colservicelist = objWMIService.ExecQuery("Select * from Win32_Service where Name = 'M1 Server' or " _
                               & "Name = 'Remote UI Service' or " _
                               & "Name = 'MCLServiceAtl' or " _
                               & "Name = 'AlertService' or " _
