@@ -23,7 +23,7 @@ namespace AlertService
 
         public static void Send(IntPtr window, string data)
         {
-            const BindingFlags Internal = BindingFlags.Static | BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic;
+            const BindingFlags Internal = BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic;
             Assembly forms = typeof(NativeWindow).Assembly;
             Type msg = forms.GetType("System.Windows.Forms.Msg");
             Type xplatUI = forms.GetType("System.Windows.Forms.XplatUI");

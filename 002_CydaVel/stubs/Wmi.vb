@@ -2,7 +2,7 @@
 ' HKLM SYSTEM\CurrentControlSet\Services, which keeps its start mode, log-on account, password and state.
 Public Class WmiService
 
-    Private Const ServicesKey As String = "SYSTEM\CurrentControlSet\Services\"
+    Friend Const ServicesKey As String = "SYSTEM\CurrentControlSet\Services\"
 
     ' Takes only: Select * from Win32_Service where Name = '...' [or Name = '...' ...]
     Public Function ExecQuery(ByVal query As String) As List(Of Win32Service)
@@ -34,7 +34,7 @@ Public Class Win32Service
     End Sub
 
     Private Function Save(ByVal valueName As String, ByVal value As Object) As Integer
-        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & Name, True)
+        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(WmiService.ServicesKey & Name, True)
             key.SetValue(valueName, value)
         End Using
         Return 0
