@@ -130,7 +130,7 @@ namespace MediaCenter.AddIn
                     {
                         COPYDATASTRUCT cds =  (COPYDATASTRUCT)Marshal.PtrToStructure(alertMsg.LParam,typeof(COPYDATASTRUCT));
 
-                        string stringData = Marshal.PtrToStringUni(cds.lpData);
+                        string stringData = Marshal.PtrToStringUni(cds.lpData, cds.cbData / 2).TrimEnd('\0');
 
                         string strDelimit = "|";
 
