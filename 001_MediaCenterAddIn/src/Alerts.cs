@@ -34,7 +34,8 @@ namespace MediaCenter.AddIn
 
         private HostControl m_hcControl; 
 		private CCCU_UIManagerClass m_UImgr;
-        private string[] m_args;
+        [ThreadStatic]
+        private static string[] m_args;
         private EventLog m_EventLog;
         private System.Threading.Thread m_HandleAlertThread;
         private bool m_Init;
@@ -134,11 +135,11 @@ namespace MediaCenter.AddIn
 
                         string strDelimit = "|";
 
-                        m_args = stringData.Split(strDelimit.ToCharArray());
+                        string[] args = stringData.Split(strDelimit.ToCharArray());
 
-                        if (m_args.Length > 0)
+                        if (args.Length > 0)
                         {
-                            m_HandleAlertThread = new System.Threading.Thread(new System.Threading.ThreadStart(ProcessAlertData));
+                            m_HandleAlertThread = new System.Threading.Thread(new System.Threading.ThreadStart(delegate { m_args = args; ProcessAlertData(); }));
                             m_HandleAlertThread.Start();
                         }
                     
@@ -174,7 +175,7 @@ namespace MediaCenter.AddIn
         
             try
             {
-                m_HandleAlertThread.Abort();
+                System.Threading.Thread.CurrentThread.Abort();
             }
             catch (Exception exp)
             {
@@ -219,7 +220,7 @@ namespace MediaCenter.AddIn
         
             try
             {
-                m_HandleAlertThread.Abort();
+                System.Threading.Thread.CurrentThread.Abort();
             }
             catch (Exception exp)
             {
