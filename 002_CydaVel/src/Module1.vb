@@ -194,8 +194,13 @@ Module Module1
 
                 LogWriteLine("Resetting password for IUSR_NMPR ...")
 
+                Err.Clear()
                 ResetUserPassword(strUser, strPassword, bDoLogging)
+                errcode_ChgAcc = Err.Number
 
+                If errcode_ChgAcc <> 0 Then
+                    LogWriteLine("Failed to reset password for IUSR_NMPR: " & Err.Description)
+                Else
                 LogWriteLine("Password for IUSR_NMPR has been reset.")
 
                 ' Set login username(IUSR_NMPR) and password for M1 Server & Remote UI Service so that we can bypass the security prompt with the same FileCategoryRight registry key settings
@@ -218,8 +223,9 @@ Module Module1
                     End If
 
                 Next
+                End If
 
-                ' errcode_ChgAcc carries the first failure from either loop. A non-zero value
+                ' errcode_ChgAcc carries the first failure from the password reset or either loop. A non-zero value
                 ' skips starting and registration and falls through to the 30 second retry.
                 If errcode_ChgAcc = 0 Then
                     colservicelist = objWMIService.ExecQuery("Select * from Win32_Service where Name = 'MCLServiceAtl' or Name = 'AlertService' or Name = 'ISSM' or Name = 'DQLWinService'")

@@ -116,17 +116,31 @@ Public Class CydaVelTests
         Assert.Equal("", printed)
     End Sub
 
-    <Fact>
-    Public Sub MissingServiceSkipsReconfigurationAndWaitsToRetry()
-        Directory.Delete(Path.Combine(machine, "registry", "LocalMachine", "system", "currentcontrolset", "services", "issm"), True)
+    Private Sub RunUntilRetry()
         Using cydaVel As Process = Start("admin")
             Dim sleeping As Boolean = Threading.SpinWait.SpinUntil(Function() Log.Contains("Sleeping for 30 seconds."), 20000)
             cydaVel.Kill()
             Assert.True(sleeping)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingServiceSkipsReconfigurationAndWaitsToRetry()
+        Directory.Delete(Path.Combine(machine, "registry", "LocalMachine", "system", "currentcontrolset", "services", "issm"), True)
+        RunUntilRetry()
         Assert.Contains("colservicelist.count=7", Log)
         Assert.DoesNotContain("Resetting password", Log)
         Assert.DoesNotContain("Changing service", Log)
+    End Sub
+
+    <Fact>
+    Public Sub FailedPasswordResetChangesNoServiceAndWaitsToRetry()
+        Directory.Delete(Path.Combine(machine, "registry", "LocalMachine", "sam", "accounts", "iusr_nmpr"), True)
+        RunUntilRetry()
+        Assert.Contains("Failed to reset password for IUSR_NMPR", Log)
+        Assert.DoesNotContain("has been reset", Log)
+        Assert.DoesNotContain("Changing service", Log)
+        Assert.Null(Value(Services & "M1 Server", "Password"))
     End Sub
 
     <Fact>
