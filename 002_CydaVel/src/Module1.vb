@@ -539,6 +539,7 @@ Module Module1
                 LogWriteLine("SetStatus: success! strStatus=" & strStatus)
                 ' save status
                 Print(2, strStatus)
+                FileClose(2)
                 Exit For
             End If
 
