@@ -280,6 +280,7 @@ Module Module1
                         Err.Clear()
                         regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(CCURegKeyPath)
                         strIntelDHSvcConfPath = regKey.GetValue(CCURegKeyValueName)
+                        regKey.Close()
                         strIntelDHSvcConfPath = strIntelDHSvcConfPath + strIntelDHSvcConfExe
                         LogWriteLine("Uninstall IntelDHSvcConf: " & strIntelDHSvcConfPath)
                         ' Wait is False, so this does not wait for the unregister to finish. The 5
@@ -489,6 +490,7 @@ Module Module1
         Err.Clear()
         regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(CCURegKeyPath)
         strCCUPath = regKey.GetValue(CCURegKeyValueName)
+        regKey.Close()
         LogWriteLine("LaunchTrayIcon: strCCUPath: " & strCCUPath)
         strFullPath = strCCUPath & "CCU\CCU_TrayIcon.exe"
 
