@@ -133,9 +133,7 @@ namespace MediaCenter.AddIn
 
                         string stringData = Marshal.PtrToStringUni(cds.lpData, cds.cbData / 2).TrimEnd('\0');
 
-                        string strDelimit = "|";
-
-                        string[] args = stringData.Split(strDelimit.ToCharArray());
+                        string[] args = stringData.Split('|');
 
                         if (args.Length > 0)
                         {
@@ -241,8 +239,7 @@ namespace MediaCenter.AddIn
             try
             {
 
-                int result = 0;
-                result = m_hcControl.Dialog(
+                int result = m_hcControl.Dialog(
 					m_args[3],
 					m_args[4],
 					new object[] {m_args[5],m_args[6]},
@@ -250,7 +247,7 @@ namespace MediaCenter.AddIn
 					true/* modal*/,
 					null,
 					null);
-                if ((result == YES_BTN))
+                if (result == YES_BTN)
                 {
                     m_hcControl.NavigateToPage(PageId.ExtensibilityURL, m_args[2]);
                 }
