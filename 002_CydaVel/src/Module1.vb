@@ -533,19 +533,18 @@ Module Module1
             'Ready to update factory status
             Err.Clear()
 
-            ' File number 2 is the same value as STATUS_FILE_ID.
-            FileOpen(2, strFactoryModeStatusFile, OpenMode.Output)
+            FileOpen(STATUS_FILE_ID, strFactoryModeStatusFile, OpenMode.Output)
             If Err.Number Then
                 LogWriteLine("SetStatus: Error writing to file:" & strFactoryModeStatusFile & " Err.Number=" & CStr(Err.Number) & ":Err.Description=" & Err.Description)
             Else
                 LogWriteLine("SetStatus: success! strStatus=" & strStatus)
                 ' save status
-                Print(2, strStatus)
-                FileClose(2)
+                Print(STATUS_FILE_ID, strStatus)
+                FileClose(STATUS_FILE_ID)
                 Exit For
             End If
 
-            FileClose(2)
+            FileClose(STATUS_FILE_ID)
 
             System.Threading.Thread.Sleep(2000)
 
