@@ -151,8 +151,8 @@ Module Module1
         LogWriteLine(" Checking if sysprep dir and factorymode reg key exists. ")
 
         LogWriteLine(" -SysprepFolder '" & strSysprepDir & "' exists: " & _
-               CBool(Dir(strSysprepDir, vbDirectory) <> ""))
-        LogWriteLine(" -FactoryMode RegKey Present: " & CBool(bFlag))
+               (Dir(strSysprepDir, vbDirectory) <> ""))
+        LogWriteLine(" -FactoryMode RegKey Present: " & bFlag)
 
         ' The main work runs only when the sysprep folder is absent and the FactoryMode flag is
         ' not set.
@@ -306,7 +306,7 @@ Module Module1
             End If
 
             ' sleep until services get stopped
-            LogWriteLine("Sleeping for " & 30L & " seconds.")
+            LogWriteLine("Sleeping for 30 seconds.")
             System.Threading.Thread.Sleep(30000)
 
         Next
