@@ -34,29 +34,29 @@ Module Module1
         Dim strCCUPath As String
         Dim strDoInstallLogging As String
 
-        Dim strSubKey1 As String
+        Dim strRunSubKey As String
 
         CCURegKeyPath = "Software\Intel\IntelDH\CCU"
         CCURegKeyValueName = "Path"
 
-        Dim strSubKey2 As String
-        Dim strValueName2 As String
-        Dim strValueenable As String
-        Dim strSysprepFolder As String
+        Dim strIntelDHSubKey As String
+        Dim strFactoryModeValueName As String
+        Dim strFactoryModeValue As String
+        Dim strSysprepValueName As String
         Dim strSysprepRegValue As String
 
-        Dim bFlag As Boolean
+        Dim bFactoryMode As Boolean
 
         'Sysprep dir is set by MMT for OTR. Read from the registry key if this exists otherwise default to original dir name.
         Dim strSysprepDir As String = "c:\sysprep"
 
-        strSubKey1 = "Software\Microsoft\Windows\CurrentVersion\Run"
-        strSubKey2 = "Software\Intel\IntelDH"
-        strValueName2 = "FactoryMode"
-        strSysprepFolder = "sysprepfolder"
+        strRunSubKey = "Software\Microsoft\Windows\CurrentVersion\Run"
+        strIntelDHSubKey = "Software\Intel\IntelDH"
+        strFactoryModeValueName = "FactoryMode"
+        strSysprepValueName = "sysprepfolder"
 
         Dim strCCUTrayIconExe As String = "CCU\CCU_TrayIcon.exe"
-        Dim strValueName1 As String = "CCUTRAYICON"
+        Dim strTrayIconValueName As String = "CCUTRAYICON"
         Dim strIntelDHSvcConfExe As String = "Intel Media Server\Tools\IntelDHSvcConf.exe"
         Dim strIntelDHSvcConfPath As String
 
@@ -76,13 +76,13 @@ Module Module1
         ' STEP 0 - start - do some variable initialization
         strPassword = GeneratePassword(20)
         strCmdLine = Command()
-        bFlag = False
+        bFactoryMode = False
         bDoLogging = False
 
 
         ' Check for sysprepfolder in the registry key.
-        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strSubKey2)
-        strSysprepRegValue = regKey.GetValue(strSysprepFolder)
+        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strIntelDHSubKey)
+        strSysprepRegValue = regKey.GetValue(strSysprepValueName)
         ' A missing value comes back as Nothing, which compares equal to vbNullString, so the
         ' default folder is kept.
         If strSysprepRegValue <> vbNullString Then 'Key must exist for otr0r_sysprep to work with the OTR 2.5 sysprep images. This ensures that sysprep dir is correctly found for MDT based images.
@@ -90,11 +90,11 @@ Module Module1
         End If
 
         ' Check for factory mode key in the registry 
-        strValueenable = regKey.GetValue(strValueName2, "FALSE")
+        strFactoryModeValue = regKey.GetValue(strFactoryModeValueName, "FALSE")
 
         ' Any value other than exactly "FALSE", including "false", counts as factory mode.
-        If strValueenable <> "FALSE" Then
-            bFlag = True
+        If strFactoryModeValue <> "FALSE" Then
+            bFactoryMode = True
         End If
 
         ' Get logging state. Default is false (logging is not enabled).
@@ -115,8 +115,8 @@ Module Module1
         If strCmdLine = "-r" Or strCmdLine = "-R" Then
             Err.Clear()
 
-            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strSubKey2, True)
-            regKey.DeleteValue(strValueName2)
+            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strIntelDHSubKey, True)
+            regKey.DeleteValue(strFactoryModeValueName)
             regKey.Close()
 
             'remove sysprep dir
@@ -152,11 +152,11 @@ Module Module1
 
         LogWriteLine(" -SysprepFolder '" & strSysprepDir & "' exists: " & _
                (Dir(strSysprepDir, vbDirectory) <> ""))
-        LogWriteLine(" -FactoryMode RegKey Present: " & bFlag)
+        LogWriteLine(" -FactoryMode RegKey Present: " & bFactoryMode)
 
         ' The main work runs only when the sysprep folder is absent and the FactoryMode flag is
         ' not set.
-        If Dir(strSysprepDir, vbDirectory) = "" And Not bFlag Then
+        If Dir(strSysprepDir, vbDirectory) = "" And Not bFactoryMode Then
 
         WshNetwork = CreateObject("WScript.Network")
         ' CURRENT_USER selects the path. SYSTEM waits for the login status and writes COMPLETE;
@@ -270,9 +270,9 @@ Module Module1
 
                         regKey.Close()
 
-                        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strSubKey1, True)
+                        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strRunSubKey, True)
                         ' Quoted so a path containing spaces runs as one command from the Run key.
-                        regKey.SetValue(strValueName1, """" & strCCUPath & """")
+                        regKey.SetValue(strTrayIconValueName, """" & strCCUPath & """")
                         regKey.Close()
                         LogWriteLine("CCU Tray Icon Path: " & strCCUPath)
 
@@ -320,7 +320,7 @@ Module Module1
 
         Dim intPWCount As Long
         Dim strNewPW As String
-        Dim lngssc As Long
+        Dim lngCharType As Long
         ' Declares 31 entries, indexes 0 to 30. The (30 - 0 + 1) factor in Case 4 must change
         ' together with this bound.
         Dim strPWChars(30) As String
@@ -361,11 +361,11 @@ Module Module1
         ' A pwLength of zero or less skips the loop and returns an empty string.
         For intPWCount = 1 To pwLength
 
-            ' Multiplying by 4 is exact, so lngssc is 1 to 4 with equal odds and picks the
+            ' Multiplying by 4 is exact, so lngCharType is 1 to 4 with equal odds and picks the
             ' character class. No class is guaranteed to appear in a given password.
-            lngssc = Int((4 * SecureRnd()) + 1)
+            lngCharType = Int((4 * SecureRnd()) + 1)
 
-            Select Case lngssc
+            Select Case lngCharType
                 ' Worked example: 90 - 65 + 1 = 26 choices, offset 65, giving "A" to "Z". The
                 ' other cases work the same way over their code ranges.
                 Case 1 : strNewPW = strNewPW & Chr(Int((90 - 65 + 1) * SecureRnd() + 0) + 65) 'Generate upper case letter
