@@ -70,7 +70,8 @@ public class AlertsTests
         Launch("1\n");
         CopyDataSender.Send(alerts.Handle, "<?!Other!?>|0|http://one/|Text|Caption|Go|Later");
         EventLog log = new EventLog("IntelDH");
-        Assert.True(Waits(() => log.Entries.Cast<EventLogEntry>().Any(e => e.Message == "Not a Valid Add-in")));
+        // The add-in creates the log with its first entry and writes each on its own thread: a read before or during that throws.
+        Assert.True(Waits(() => { try { return log.Entries.Cast<EventLogEntry>().Any(e => e.Message == "Not a Valid Add-in"); } catch (Exception) { return false; } }));
         Assert.Equal("AlertAddin", log.Entries[0].Source);
         Assert.DoesNotContain("Dialog", Printed);
         Assert.DoesNotContain("NavigateToPage", Printed);
